@@ -1,0 +1,187 @@
+' Stand-in for Microsoft.PointOfService, the POS for .NET framework, and for the one device it finds
+' here: a line display with a magnetic card reader, service object "Ing6XXX". The display prints each
+' text as a line on standard output; a card is swiped by typing a line of track 1 data on standard
+' input. Only the members that the program calls are here.
+
+Public Enum DeviceCompatibilities
+  OposAndCompatibilityLevel1
+End Enum
+
+Public Enum DisplayTextMode
+  Normal
+End Enum
+
+Public Class DataEventArgs
+  Inherits System.EventArgs
+End Class
+
+Public Class DeviceInfo
+  Public ReadOnly Property [Type] As String
+  Public ReadOnly Property ServiceObjectName As String = "Ing6XXX"
+  Public ReadOnly Property LogicalNames As String()
+  Public ReadOnly Property Description As String
+
+  Friend Sub New(ByVal deviceType As String, ByVal description As String)
+    Me.Type = deviceType
+    Me.LogicalNames = New String() {ServiceObjectName + deviceType}
+    Me.Description = description
+  End Sub
+End Class
+
+Public Class DeviceCollection
+  Inherits System.Collections.Generic.List(Of DeviceInfo)
+End Class
+
+Public Class PosExplorer
+
+  Public Function GetDevices(ByVal compatibility As DeviceCompatibilities) As DeviceCollection
+    Dim devices As New DeviceCollection
+    devices.Add(New DeviceInfo("LineDisplay", "Ing6XXX line display"))
+    devices.Add(New DeviceInfo("Msr", "Ing6XXX magnetic card reader"))
+    Return devices
+  End Function
+
+  Public Function CreateInstance(ByVal device As DeviceInfo) As PosCommon
+    If device.Type = "Msr" Then Return New Msr(device)
+    Return New LineDisplay(device)
+  End Function
+
+End Class
+
+''' <summary>
+''' A device is held by one instance at a time: Claim throws while another instance holds it, and
+''' Release or Close frees it.
+''' </summary>
+Public MustInherit Class PosCommon
+
+  Private Shared ReadOnly Holders As New System.Collections.Generic.Dictionary(Of String, PosCommon)
+  Private ReadOnly csDevice As String
+
+  Public Property DeviceEnabled As Boolean
+
+  Protected Sub New(ByVal device As DeviceInfo)
+    csDevice = device.LogicalNames(0)
+  End Sub
+
+  Protected ReadOnly Property Claimed As Boolean
+    Get
+      SyncLock Holders
+        Return Holders.ContainsKey(csDevice) AndAlso Holders(csDevice) Is Me
+      End SyncLock
+    End Get
+  End Property
+
+  Public Sub Open()
+  End Sub
+
+  Public Sub Claim(ByVal timeout As Integer)
+    SyncLock Holders
+      If Holders.ContainsKey(csDevice) AndAlso Not Claimed Then
+        Throw New System.InvalidOperationException(csDevice + " is claimed by another instance")
+      End If
+      Holders(csDevice) = Me
+    End SyncLock
+  End Sub
+
+  Public Sub Release()
+    SyncLock Holders
+      If Claimed Then Holders.Remove(csDevice)
+    End SyncLock
+  End Sub
+
+  Public Sub Close()
+    DeviceEnabled = False
+    Release()
+  End Sub
+
+End Class
+
+Public Class LineDisplay
+  Inherits PosCommon
+
+  Friend Sub New(ByVal device As DeviceInfo)
+    MyBase.New(device)
+  End Sub
+
+  Public Sub ClearText()
+    ' A printed line can't be taken back: the next DisplayText line is the display's new text.
+  End Sub
+
+  Public Sub DisplayText(ByVal text As String, ByVal mode As DisplayTextMode)
+    System.Console.WriteLine(text)
+  End Sub
+
+End Class
+
+Public Class Msr
+  Inherits PosCommon
+
+  Public Event DataEvent(ByVal sender As Object, ByVal e As DataEventArgs)
+
+  ' %B account ^ SURNAME[ SUFFIX]/FIRST[ MIDDLE][.TITLE] ^ YYMM, service code, discretionary data ?
+  Private Shared ReadOnly Track1 As New System.Text.RegularExpressions.Regex( _
+    "^%B(\d+)\^([^ /^]+) ?([^/^]*)/([^ .^]*) ?([^.^]*)\.?([^^]*)\^(\d{4})(\d{3})[^?]*\?")
+
+  Private cbDataEventEnabled As Boolean
+
+  Public ReadOnly Property AccountNumber As String = ""
+  Public ReadOnly Property Surname As String = ""
+  Public ReadOnly Property Suffix As String = ""
+  Public ReadOnly Property FirstName As String = ""
+  Public ReadOnly Property MiddleInitial As String = ""
+  Public ReadOnly Property Title As String = ""
+  Public ReadOnly Property ExpirationDate As String = ""
+  Public ReadOnly Property ServiceCode As String = ""
+
+  Friend Sub New(ByVal device As DeviceInfo)
+    MyBase.New(device)
+  End Sub
+
+  ''' <summary>
+  ''' Set True on a claimed, enabled reader, it waits for a swipe on a background thread.
+  ''' </summary>
+  Public Property DataEventEnabled As Boolean
+    Get
+      Return cbDataEventEnabled
+    End Get
+    Set(ByVal value As Boolean)
+      cbDataEventEnabled = value
+      If value AndAlso Claimed AndAlso DeviceEnabled Then
+        Dim input As System.IO.TextReader = System.Console.In
+        Dim context As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
+        Dim reader As New System.Threading.Thread(Sub() WaitForSwipe(input, context))
+        reader.IsBackground = True
+        reader.Start()
+      End If
+    End Set
+  End Property
+
+  ''' <summary>
+  ''' Skips lines that aren't track 1 data. The first that is sets the card's fields and raises
+  ''' DataEvent, through the context where there is one. At the end of the input it stops.
+  ''' </summary>
+  Private Sub WaitForSwipe(ByVal input As System.IO.TextReader, ByVal context As System.Threading.SynchronizationContext)
+    Dim line As String = input.ReadLine()
+    Do Until line Is Nothing
+      Dim card As System.Text.RegularExpressions.Match = Track1.Match(line.Trim())
+      If card.Success Then
+        _AccountNumber = card.Groups(1).Value
+        _Surname = card.Groups(2).Value
+        _Suffix = card.Groups(3).Value
+        _FirstName = card.Groups(4).Value
+        _MiddleInitial = card.Groups(5).Value
+        _Title = card.Groups(6).Value
+        _ExpirationDate = card.Groups(7).Value
+        _ServiceCode = card.Groups(8).Value
+        If context Is Nothing Then
+          RaiseEvent DataEvent(Me, New DataEventArgs)
+        Else
+          context.Post(Sub(state) RaiseEvent DataEvent(Me, New DataEventArgs), Nothing)
+        End If
+        Return
+      End If
+      line = input.ReadLine()
+    Loop
+  End Sub
+
+End Class
