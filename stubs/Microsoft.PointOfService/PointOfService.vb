@@ -122,8 +122,6 @@ Public Class Msr
   Private Shared ReadOnly Track1 As New System.Text.RegularExpressions.Regex( _
     "^%B(\d+)\^([^ /^]+) ?([^/^]*)/([^ .^]*) ?([^.^]*)\.?([^^]*)\^(\d{4})(\d{3})[^?]*\?")
 
-  Private cbDataEventEnabled As Boolean
-
   Public ReadOnly Property AccountNumber As String = ""
   Public ReadOnly Property Surname As String = ""
   Public ReadOnly Property Suffix As String = ""
@@ -140,12 +138,8 @@ Public Class Msr
   ''' <summary>
   ''' Set True on a claimed, enabled reader, it waits for a swipe on a background thread.
   ''' </summary>
-  Public Property DataEventEnabled As Boolean
-    Get
-      Return cbDataEventEnabled
-    End Get
+  Public WriteOnly Property DataEventEnabled As Boolean
     Set(ByVal value As Boolean)
-      cbDataEventEnabled = value
       If value AndAlso Claimed AndAlso DeviceEnabled Then
         Dim input As System.IO.TextReader = System.Console.In
         Dim context As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
