@@ -69,7 +69,8 @@ Public Class CCReader
     Try
       oKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\POSfor.NET\Setup", _
                                     False)
-      oRegVal = CType(oKey.GetValue("InstallPath"), String)
+      oRegVal = CType(oKey.GetValue("InstallPath", ""), String)
+      oKey.Close()
 
     Catch ex As Exception
 
@@ -158,13 +159,17 @@ Public Class CCReader
       coLD.Close()
       ShowLDMessage = True
     Catch ex As System.Exception
+      Try
+        coLD.Close()
+      Catch
+      End Try
       ShowLDMessage = False
     End Try
   End Function
 
   ''' <summary>
   ''' The result of the prompt is ignored, so the return value reflects only the reader setup. The
-  ''' reader stays claimed and enabled until DataObtained releases it.
+  ''' reader stays claimed and enabled until DataObtained or the next StartSwipe closes it.
   ''' </summary>
   Public Function StartSwipe() As Boolean
     Try
@@ -173,7 +178,8 @@ Public Class CCReader
       coLD = CType(coPosCommon, LineDisplay)
       'Display Message on the Line Display
       ShowLDMessage("Scan Card: ")
-      'Get an instance of the MSR Object
+      'Get an instance of the MSR Object, closing the one a previous Start left waiting
+      If coMsr IsNot Nothing Then coMsr.Close()
       coPosCommon = CType(coPosExplorer.CreateInstance(coDeviceMSR), PosCommon)
       coMsr = CType(coPosCommon, Msr)
       coMsr.Open()
@@ -202,8 +208,8 @@ Public Class CCReader
     csFirstName = MSR.FirstName
     csLastName = MSR.Surname
     csMiddleInitial = MSR.MiddleInitial
-    ' A code of "201" gives 201; a non-numeric code throws here, before the reader is released.
-    ciServiceCode = CType(MSR.ServiceCode, Integer)
+    ' A code of "201" gives 201; a blank or non-numeric code gives 0.
+    Integer.TryParse(MSR.ServiceCode, ciServiceCode)
     csSuffix = MSR.Suffix
 
     'Release the Device
@@ -212,6 +218,8 @@ Public Class CCReader
       coMsr.DataEventEnabled = False
       coMsr.DeviceEnabled() = False
       coMsr.Release()
+      coMsr.Close()
+      coMsr = Nothing
       ShowLDMessage("Thank You")
     Catch ex As System.Exception
       Throw ex

@@ -8,6 +8,7 @@ Public Class JobTests
 
   Private Const Card1 As String = "%B4111111111111111^SMITH JR/JOHN A.MR^2512201000?"
   Private Const Card2 As String = "%B5500000000000004^DOE/JANE^2701101?"
+  Private Const NoServiceCode As String = "%B6011000000000004^ROE/RICHARD^2612^?"
   Private ReadOnly coOut As New StringWriter
 
   Public Sub New()
@@ -46,18 +47,20 @@ Public Class JobTests
   End Sub
 
   <Fact>
-  Public Sub StartAgainWhileAReaderWaitsFails()
+  Public Sub StartAgainRestartsTheWaitWhileAnotherReaderFails()
     Dim first As New CCReader, second As New CCReader
     Dim started As Boolean = first.IsDevicePresent() AndAlso first.StartSwipe()
-    Dim again As Boolean = second.IsDevicePresent() AndAlso second.StartSwipe()
+    Dim other As Boolean = second.IsDevicePresent() AndAlso second.StartSwipe()
+    Dim again As Boolean = first.StartSwipe()
     first.coMsr.Release()
     Assert.True(started)
-    Assert.False(again)
+    Assert.False(other)
+    Assert.True(again)
   End Sub
 
   <Fact>
   Public Sub EachSwipeIsAppendedAndTheNextCardAwaited()
-    Console.SetIn(New StringReader(Card1 + vbLf + "not a card" + vbLf + Card2 + vbLf))
+    Console.SetIn(New StringReader(Card1 + vbLf + "not a card" + vbLf + NoServiceCode + vbLf + Card2 + vbLf))
     Using form As New frmMain
       form.Show()
       CType(form.Controls("btnStart"), Button).PerformClick()
@@ -67,9 +70,11 @@ Public Class JobTests
       Assert.True(scanned)
       Assert.Equal("Account:   4111111111111111" + vbCrLf + "Exp Date:  2512" + vbCrLf + _
                    "Name:      MR JOHN A SMITH JR" + vbCrLf + "Serv.Code: 201" + vbCrLf + _
+                   "Account:   6011000000000004" + vbCrLf + "Exp Date:  2612" + vbCrLf + _
+                   "Name:       RICHARD  ROE " + vbCrLf + "Serv.Code: 0" + vbCrLf + _
                    "Account:   5500000000000004" + vbCrLf + "Exp Date:  2701" + vbCrLf + _
                    "Name:       JANE  DOE " + vbCrLf + "Serv.Code: 101" + vbCrLf, box.Text)
-      Assert.Equal(String.Join(Environment.NewLine, "Scan Card: ", "Thank You", "Scan Card: ", "Thank You", "Scan Card: ", ""), coOut.ToString())
+      Assert.Equal(String.Join(Environment.NewLine, "Scan Card: ", "Thank You", "Scan Card: ", "Thank You", "Scan Card: ", "Thank You", "Scan Card: ", ""), coOut.ToString())
     End Using
   End Sub
 

@@ -119,8 +119,9 @@ Public Class Msr
   Public Event DataEvent(ByVal sender As Object, ByVal e As DataEventArgs)
 
   ' %B account ^ SURNAME[ SUFFIX]/FIRST[ MIDDLE][.TITLE] ^ YYMM, service code, discretionary data ?
+  ' A card without an expiry date or a service code has a ^ in its place.
   Private Shared ReadOnly Track1 As New System.Text.RegularExpressions.Regex( _
-    "^%B(\d+)\^([^ /^]+) ?([^/^]*)/([^ .^]*) ?([^.^]*)\.?([^^]*)\^(\d{4})(\d{3})[^?]*\?")
+    "^%B(\d+)\^([^ /^]+) ?([^/^]*)/([^ .^]*) ?([^.^]*)\.?([^^]*)\^(?:(\d{4})|\^)(?:(\d{3})|\^)[^?]*\?")
 
   Public ReadOnly Property AccountNumber As String = ""
   Public ReadOnly Property Surname As String = ""
@@ -135,47 +136,75 @@ Public Class Msr
     MyBase.New(device)
   End Sub
 
+  ' The reader that waits for a swipe, the context to raise its DataEvent in, and the input whose
+  ' lines are read for it, one thread for each input.
+  Private Shared ReadOnly Swipes As New Object
+  Private Shared coWaiting As Msr
+  Private Shared coContext As System.Threading.SynchronizationContext
+  Private Shared coInput As System.IO.TextReader
+
   ''' <summary>
-  ''' Set True on a claimed, enabled reader, it waits for a swipe on a background thread.
+  ''' Set True on a claimed, enabled reader, it makes this reader the one that waits for a swipe.
   ''' </summary>
   Public WriteOnly Property DataEventEnabled As Boolean
     Set(ByVal value As Boolean)
       If value AndAlso Claimed AndAlso DeviceEnabled Then
-        Dim input As System.IO.TextReader = System.Console.In
-        Dim context As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
-        Dim reader As New System.Threading.Thread(Sub() WaitForSwipe(input, context))
-        reader.IsBackground = True
-        reader.Start()
+        SyncLock Swipes
+          coWaiting = Me
+          coContext = System.Threading.SynchronizationContext.Current
+          If coInput IsNot System.Console.In Then
+            coInput = System.Console.In
+            Dim reader As New System.Threading.Thread(AddressOf ReadSwipes)
+            reader.IsBackground = True
+            reader.Start(coInput)
+          End If
+          System.Threading.Monitor.PulseAll(Swipes)
+        End SyncLock
       End If
     End Set
   End Property
 
   ''' <summary>
-  ''' Skips lines that aren't track 1 data. The first that is sets the card's fields and raises
-  ''' DataEvent, through the context where there is one. At the end of the input it stops.
+  ''' Reads a line whenever a reader waits, and hands a line of track 1 data to the reader that is
+  ''' still claimed and enabled by then: it sets the card's fields and raises DataEvent, through the
+  ''' context where there is one, once. Other lines are skipped. It stops at the end of the input,
+  ''' or when readers are enabled on another input.
   ''' </summary>
-  Private Sub WaitForSwipe(ByVal input As System.IO.TextReader, ByVal context As System.Threading.SynchronizationContext)
-    Dim line As String = input.ReadLine()
-    Do Until line Is Nothing
+  Private Shared Sub ReadSwipes(ByVal input As Object)
+    Do
+      SyncLock Swipes
+        Do While coWaiting Is Nothing AndAlso input Is coInput
+          System.Threading.Monitor.Wait(Swipes)
+        Loop
+        If input IsNot coInput Then Return
+      End SyncLock
+      Dim line As String = CType(input, System.IO.TextReader).ReadLine()
+      If line Is Nothing Then Return
       Dim card As System.Text.RegularExpressions.Match = Track1.Match(line.Trim())
-      If card.Success Then
-        _AccountNumber = card.Groups(1).Value
-        _Surname = card.Groups(2).Value
-        _Suffix = card.Groups(3).Value
-        _FirstName = card.Groups(4).Value
-        _MiddleInitial = card.Groups(5).Value
-        _Title = card.Groups(6).Value
-        _ExpirationDate = card.Groups(7).Value
-        _ServiceCode = card.Groups(8).Value
-        If context Is Nothing Then
-          RaiseEvent DataEvent(Me, New DataEventArgs)
-        Else
-          context.Post(Sub(state) RaiseEvent DataEvent(Me, New DataEventArgs), Nothing)
+      SyncLock Swipes
+        If card.Success AndAlso coWaiting IsNot Nothing AndAlso coWaiting.Claimed AndAlso coWaiting.DeviceEnabled Then
+          Dim swiped As Msr = coWaiting
+          coWaiting = Nothing
+          swiped.Read(card, coContext)
         End If
-        Return
-      End If
-      line = input.ReadLine()
+      End SyncLock
     Loop
+  End Sub
+
+  Private Sub Read(ByVal card As System.Text.RegularExpressions.Match, ByVal context As System.Threading.SynchronizationContext)
+    _AccountNumber = card.Groups(1).Value
+    _Surname = card.Groups(2).Value
+    _Suffix = card.Groups(3).Value
+    _FirstName = card.Groups(4).Value
+    _MiddleInitial = card.Groups(5).Value
+    _Title = card.Groups(6).Value
+    _ExpirationDate = card.Groups(7).Value
+    _ServiceCode = card.Groups(8).Value
+    If context Is Nothing Then
+      RaiseEvent DataEvent(Me, New DataEventArgs)
+    Else
+      context.Post(Sub(state) RaiseEvent DataEvent(Me, New DataEventArgs), Nothing)
+    End If
   End Sub
 
 End Class
