@@ -166,9 +166,9 @@ Public Class Msr
 
   ''' <summary>
   ''' Reads a line whenever a reader waits, and hands a line of track 1 data to the reader that is
-  ''' still claimed and enabled by then: it sets the card's fields and raises DataEvent, through the
-  ''' context where there is one, once. Other lines are skipped. It stops at the end of the input,
-  ''' or when readers are enabled on another input.
+  ''' still claimed and enabled by then: it sets the card's fields and raises DataEvent once, in the
+  ''' context (the window's) where the reader was enabled. Other lines are skipped. It stops at the
+  ''' end of the input, or when readers are enabled on another input.
   ''' </summary>
   Private Shared Sub ReadSwipes(ByVal input As Object)
     Do
@@ -200,11 +200,7 @@ Public Class Msr
     _Title = card.Groups(6).Value
     _ExpirationDate = card.Groups(7).Value
     _ServiceCode = card.Groups(8).Value
-    If context Is Nothing Then
-      RaiseEvent DataEvent(Me, New DataEventArgs)
-    Else
-      context.Post(Sub(state) RaiseEvent DataEvent(Me, New DataEventArgs), Nothing)
-    End If
+    context.Post(Sub(state) RaiseEvent DataEvent(Me, New DataEventArgs), Nothing)
   End Sub
 
 End Class
