@@ -114,7 +114,7 @@ Public Class CCReader
         coPosExplorer = New PosExplorer
         'Get an Instance of the Device Collection
         ccDevices = coPosExplorer.GetDevices( _
-                                    CType([Enum].Parse(GetType(DeviceCompatibilities), "OposAndCompatibilityLevel1", False), DeviceCompatibilities))
+                                    DeviceCompatibilities.OposAndCompatibilityLevel1)
 
         'Check for the right Devices
         For Each device In ccDevices
