@@ -174,13 +174,13 @@ Public Class CCReader
   Public Function StartSwipe() As Boolean
     Try
       'Get an instance of the Line Display Object
-      coPosCommon = CType(coPosExplorer.CreateInstance(coDeviceLD), PosCommon)
+      coPosCommon = coPosExplorer.CreateInstance(coDeviceLD)
       coLD = CType(coPosCommon, LineDisplay)
       'Display Message on the Line Display
       ShowLDMessage("Scan Card: ")
       'Get an instance of the MSR Object, closing the one a previous Start left waiting
       If coMsr IsNot Nothing Then coMsr.Close()
-      coPosCommon = CType(coPosExplorer.CreateInstance(coDeviceMSR), PosCommon)
+      coPosCommon = coPosExplorer.CreateInstance(coDeviceMSR)
       coMsr = CType(coPosCommon, Msr)
       coMsr.Open()
       coMsr.Claim(30)
