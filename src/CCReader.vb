@@ -197,8 +197,6 @@ Public Class CCReader
   ''' release and the "Thank You" message.
   ''' </summary>
   Public Sub DataObtained(ByVal source As Object, ByVal d As DataEventArgs) Handles coMsr.DataEvent
-    Dim txtFinal As String = d.ToString() + vbCrLf
-
     Dim MSR As Msr = CType(coPosCommon, Msr)
 
     ' get the values of the variables directly from the MSR interface
