@@ -184,8 +184,8 @@ Public Class CCReader
       coMsr = CType(coPosCommon, Msr)
       coMsr.Open()
       coMsr.Claim(30)
-      coMsr.DeviceEnabled() = True
-      coMsr.DataEventEnabled() = True
+      coMsr.DeviceEnabled = True
+      coMsr.DataEventEnabled = True
       StartSwipe = True
     Catch ex As System.Exception
       StartSwipe = False
@@ -214,7 +214,7 @@ Public Class CCReader
     Try
       ' Events and the device are disabled before Release, in that order.
       coMsr.DataEventEnabled = False
-      coMsr.DeviceEnabled() = False
+      coMsr.DeviceEnabled = False
       coMsr.Release()
       coMsr.Close()
       coMsr = Nothing
