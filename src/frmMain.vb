@@ -45,16 +45,13 @@ Partial Public Class frmMain
   ''' Appends the swipe to txtOut, then starts waiting for the next card on a new reader.
   ''' </summary>
   Public Sub CCScanned(ByVal cbValue As Boolean) Handles coCCReader.CreditCardScanned
-    Dim coTempReader As CCReader = coCCReader
-
-    txtOut.Text += "Account:   " + coTempReader.Account + vbCrLf
-    txtOut.Text += "Exp Date:  " + coTempReader.ExpirationDate + vbCrLf
+    txtOut.Text += "Account:   " + coCCReader.Account + vbCrLf
+    txtOut.Text += "Exp Date:  " + coCCReader.ExpirationDate + vbCrLf
     ' Parts are joined by single spaces, so an empty title gives " John A Smith " with a leading
     ' space.
-    txtOut.Text += "Name:      " + coTempReader.Title + " " + coTempReader.FirstName + " " + coTempReader.MiddleInitial + " " + coTempReader.LastName + " " + coTempReader.Suffix + vbCrLf
-    txtOut.Text += "Serv.Code: " + CStr(coTempReader.ServiceCode) + vbCrLf
+    txtOut.Text += "Name:      " + coCCReader.Title + " " + coCCReader.FirstName + " " + coCCReader.MiddleInitial + " " + coCCReader.LastName + " " + coCCReader.Suffix + vbCrLf
+    txtOut.Text += "Serv.Code: " + CStr(coCCReader.ServiceCode) + vbCrLf
 
-    coTempReader = Nothing
     ' Reassigning this WithEvents field moves the CCScanned handler from the old reader to the new
     ' one.
     coCCReader = Nothing
